@@ -100,20 +100,23 @@ Module Notif_MessageModule
 
             If loListNo.Count > 0 Then
                 For Each loList In loListNo
+                    ' An ALL row with no member devices, or a row of another recipient type,
+                    ' builds no payload, so its post is empty and is refused.
+                    strNotif = ""
 
                     ' Rows with a blank CFCM_ID are skipped, including ALL rows, and stay
                     ' unprocessed.
                     If loList.CFCM_ID.Trim <> "" Then
 
-                        ' Each app type has its own key and app ID. A recipient's CAPP_TYPE must
-                        ' match a config row, because FirstOrDefault gives Nothing and ToString
-                        ' then throws. The outer catch then ends the run for every later row.
+                        ' Each app type has its own key and app ID. A CAPP_TYPE with no config row
+                        ' gives Nothing for both, so the service refuses that row's post and the
+                        ' row stays unprocessed.
                         Dim hasilAUTH As String = (From DataForm In loListAppId
                                                    Where DataForm.CAPP_TYPE.Trim = loList.CAPP_TYPE.Trim
-                                                   Select DataForm.CTOKEN_ID).FirstOrDefault.ToString
+                                                   Select DataForm.CTOKEN_ID).FirstOrDefault
                         Dim hasilAPPID As String = (From DataForm In loListAppId
                                                     Where DataForm.CAPP_TYPE.Trim = loList.CAPP_TYPE.Trim
-                                                    Select DataForm.CAPP_ID).FirstOrDefault.ToString
+                                                    Select DataForm.CAPP_ID).FirstOrDefault
 
                         ' A new request is built for each row because an HttpWebRequest can send
                         ' only one body.
@@ -128,11 +131,11 @@ Module Notif_MessageModule
                             ' The first two characters of CAPP_TYPE pick data.tag: "OS" sends
                             ' "order", "PM" sends "package", and any other prefix sends no tag.
                             If Left(loList.CAPP_TYPE.Trim, 2) = "OS" Then
-                                strNotif = "{""app_id"": """ & hasilAPPID & """,""headings"": {""en"": """ & loList.CTITLE & """},""small_icon"": """ & smalliconAppSet & """,""large_icon"": """ & largeiconappSet & """,""url"": """ & urlimg & """,""android_group"": """ & loList.CMESSAGE_GROUP & """,""contents"": {""en"": """ & loList.CMESSAGE & """},""data"": {""tag"":""order"",""page"":""" & pages & """,""cref_no"":""" & loList.CMESSAGE_REF_ID & """},""include_player_ids"": [""" & loList.CFCM_ID & """]}"
+                                strNotif = "{""app_id"": """ & hasilAPPID & """,""headings"": {""en"": """ & HttpUtility.JavaScriptStringEncode(loList.CTITLE) & """},""small_icon"": """ & smalliconAppSet & """,""large_icon"": """ & largeiconappSet & """,""url"": """ & urlimg & """,""android_group"": """ & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE_GROUP) & """,""contents"": {""en"": """ & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE) & """},""data"": {""tag"":""order"",""page"":""" & pages & """,""cref_no"":""" & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE_REF_ID) & """},""include_player_ids"": [""" & HttpUtility.JavaScriptStringEncode(loList.CFCM_ID) & """]}"
                             ElseIf Left(loList.CAPP_TYPE.Trim, 2) = "PM" Then
-                                strNotif = "{""app_id"": """ & hasilAPPID & """,""headings"": {""en"": """ & loList.CTITLE & """},""small_icon"": """ & smalliconAppSet & """,""large_icon"": """ & largeiconappSet & """,""url"": """ & urlimg & """,""android_group"": """ & loList.CMESSAGE_GROUP & """,""contents"": {""en"": """ & loList.CMESSAGE & """},""data"": {""tag"":""package"",""page"":""" & pages & """,""cref_no"":""" & loList.CMESSAGE_REF_ID & """},""include_player_ids"": [""" & loList.CFCM_ID & """]}"
+                                strNotif = "{""app_id"": """ & hasilAPPID & """,""headings"": {""en"": """ & HttpUtility.JavaScriptStringEncode(loList.CTITLE) & """},""small_icon"": """ & smalliconAppSet & """,""large_icon"": """ & largeiconappSet & """,""url"": """ & urlimg & """,""android_group"": """ & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE_GROUP) & """,""contents"": {""en"": """ & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE) & """},""data"": {""tag"":""package"",""page"":""" & pages & """,""cref_no"":""" & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE_REF_ID) & """},""include_player_ids"": [""" & HttpUtility.JavaScriptStringEncode(loList.CFCM_ID) & """]}"
                             Else
-                                strNotif = "{""app_id"": """ & hasilAPPID & """,""headings"": {""en"": """ & loList.CTITLE & """},""small_icon"": """ & smalliconAppSet & """,""large_icon"": """ & largeiconappSet & """,""url"": """ & urlimg & """,""android_group"": """ & loList.CMESSAGE_GROUP & """,""contents"": {""en"": """ & loList.CMESSAGE & """},""data"": {""page"":""" & pages & """,""cref_no"":""" & loList.CMESSAGE_REF_ID & """},""include_player_ids"": [""" & loList.CFCM_ID & """]}"
+                                strNotif = "{""app_id"": """ & hasilAPPID & """,""headings"": {""en"": """ & HttpUtility.JavaScriptStringEncode(loList.CTITLE) & """},""small_icon"": """ & smalliconAppSet & """,""large_icon"": """ & largeiconappSet & """,""url"": """ & urlimg & """,""android_group"": """ & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE_GROUP) & """,""contents"": {""en"": """ & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE) & """},""data"": {""page"":""" & pages & """,""cref_no"":""" & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE_REF_ID) & """},""include_player_ids"": [""" & HttpUtility.JavaScriptStringEncode(loList.CFCM_ID) & """]}"
                             End If
                         ElseIf loList.CRECIPIENT_TYPE.Trim = "ALL" Then
                             Dim loListAll As New List(Of GetMobileNotificationMessageResultDTO)
@@ -147,14 +150,14 @@ Module Notif_MessageModule
                             If loListAll.Count > 0 Then
                                 For Each crow In loListAll
                                     With crow
-                                        strfilters = strfilters & """" & crow.CFCM_ID & ""","
+                                        strfilters = strfilters & """" & HttpUtility.JavaScriptStringEncode(crow.CFCM_ID) & ""","
 
                                     End With
                                 Next
                                 ' This drops the trailing comma. For member IDs a and b the list
                                 ' goes from "a","b", to "a","b".
                                 strfilters = Left(strfilters, Len(strfilters) - 1)
-                                strNotif = "{""app_id"": """ & hasilAPPID & """,""headings"": {""en"": """ & loList.CTITLE & """},""small_icon"": """ & smalliconAppSet & """,""large_icon"": """ & largeiconappSet & """,""url"": """ & urlimg & """,""android_group"": """ & loList.CMESSAGE_GROUP & """,""contents"": {""en"": """ & loList.CMESSAGE & """},""data"": {""page"":""" & pages & """,""cref_no"":""" & loList.CMESSAGE_REF_ID & """},""include_player_ids"": [" & strfilters & "]}"
+                                strNotif = "{""app_id"": """ & hasilAPPID & """,""headings"": {""en"": """ & HttpUtility.JavaScriptStringEncode(loList.CTITLE) & """},""small_icon"": """ & smalliconAppSet & """,""large_icon"": """ & largeiconappSet & """,""url"": """ & urlimg & """,""android_group"": """ & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE_GROUP) & """,""contents"": {""en"": """ & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE) & """},""data"": {""page"":""" & pages & """,""cref_no"":""" & HttpUtility.JavaScriptStringEncode(loList.CMESSAGE_REF_ID) & """},""include_player_ids"": [" & strfilters & "]}"
                             End If
 
                         End If
@@ -168,10 +171,13 @@ Module Notif_MessageModule
 
                                     Dim requestStream As IO.Stream = request.GetRequestStream()
                                     requestStream.Write(byteArray, 0, byteArray.Length)
+                                    requestStream.Close()
 
                                     Dim response As System.Net.HttpWebResponse = request.GetResponse()
                                     Dim reader As New IO.StreamReader(response.GetResponseStream())
                                     responseString = reader.ReadToEnd()
+                                    reader.Close()
+                                    response.Close()
                                     Logger.Log.Debug(responseString)
 
 
@@ -202,7 +208,7 @@ Module Notif_MessageModule
 
                                 Catch ex As Exception
                                     Logger.Log.Error("send Notif has Error Individual")
-                                    Logger.Log.Error(loException)
+                                    Logger.Log.Error(ex)
                                 End Try
 
                             End If
@@ -212,12 +218,15 @@ Module Notif_MessageModule
                                 Dim requestStream As IO.Stream = request.GetRequestStream()
                                 Logger.Log.Debug("mulai send2")
                                 requestStream.Write(byteArray, 0, byteArray.Length)
+                                requestStream.Close()
                                 Logger.Log.Debug("mulai send3")
                                 Dim response As System.Net.HttpWebResponse = request.GetResponse()
                                 Logger.Log.Debug("mulai send4")
                                 Dim reader As New IO.StreamReader(response.GetResponseStream())
                                 Logger.Log.Debug("mulai send5")
                                 responseString = reader.ReadToEnd()
+                                reader.Close()
+                                response.Close()
                                 Logger.Log.Debug("mulai send6")
                                 Logger.Log.Debug(responseString)
 
@@ -238,7 +247,7 @@ Module Notif_MessageModule
                                 loException.ThrowExceptionIfErrors()
                             Catch ex As Exception
                                 Logger.Log.Error("send Notif has Error all")
-                                Logger.Log.Error(loException)
+                                Logger.Log.Error(ex)
                             End Try
                         End If
                     End If
@@ -249,7 +258,7 @@ Module Notif_MessageModule
 
         Catch ex As Exception
             Logger.Log.Error("Connection has Error")
-            Logger.Log.Error(loException)
+            Logger.Log.Error(ex)
         Finally
             If loConn IsNot Nothing Then
                 ' ConnectionState.Closed is zero, which is what Nothing becomes for an enum, so

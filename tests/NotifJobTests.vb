@@ -33,13 +33,14 @@ Public Class NotifJobTests
     <Fact>
     Public Sub IndividualPush_PostsTheRowToItsDevice_ThenMarksItProcessed()
         AddRecipient("M1", "INDIVIDUAL", "OSAPP", "device-1")
+        Execute("UPDATE GSM_MOBILE_NOTIFICATION SET CTITLE = 'Say ""hi"" \' || char(10) || 'now'")
 
         Notif_MessageModule.Main()
 
         Dim loPost = Assert.Single(moPosts)
         Assert.Equal("Basic key-os", loPost.Authorization)
         Assert.Equal("app-os", loPost.Body.GetProperty("app_id").GetString())
-        Assert.Equal("Title M1", loPost.Body.GetProperty("headings").GetProperty("en").GetString())
+        Assert.Equal("Say ""hi"" \" & vbLf & "now", loPost.Body.GetProperty("headings").GetProperty("en").GetString())
         Assert.Equal("Message M1", loPost.Body.GetProperty("contents").GetProperty("en").GetString())
         Assert.Equal("Group M1", loPost.Body.GetProperty("android_group").GetString())
         Assert.Equal("Ref M1", loPost.Body.GetProperty("data").GetProperty("cref_no").GetString())
@@ -101,6 +102,28 @@ Public Class NotifJobTests
         Assert.Equal("0", Scalar("SELECT SUM(LPROCESS) FROM GSM_MOBILE_NOTIFICATION_RECIPIENT"))
     End Sub
 
+    <Fact>
+    Public Sub RowsWithNoPayloadOrNoAppConfig_StayUnprocessed_AndDoNotStopLaterRows()
+        AddRecipient("M1", "INDIVIDUAL", "XXAPP", "device-9")
+        AddRecipient("M2", "INDIVIDUAL", "OSAPP", "device-1")
+        AddRecipient("M3", "ALL", "PMAPP", "all")
+
+        Notif_MessageModule.Main()
+
+        Assert.DoesNotContain(moPosts, Function(loPost) loPost.Authorization = "Basic key-pm")
+        Assert.Equal("M2", Scalar("SELECT GROUP_CONCAT(CMESSAGE_ID) FROM GSM_MOBILE_NOTIFICATION_RECIPIENT WHERE LPROCESS = 1"))
+    End Sub
+
+    <Fact>
+    Public Sub FailedQuery_IsLoggedWithItsCause()
+        Execute("DROP TABLE ESM_MEMBER")
+        AddRecipient("M1", "ALL", "PMAPP", "all")
+
+        Notif_MessageModule.Main()
+
+        Assert.Contains("no such table: ESM_MEMBER", moLog.ToString())
+    End Sub
+
     Private Sub AddRecipient(pcMessageId As String, pcRecipientType As String, pcAppType As String, pcFcmId As String)
         Execute($"INSERT INTO GSM_MOBILE_NOTIFICATION VALUES ('P01', '{pcMessageId}', 'Title {pcMessageId}', 'Message {pcMessageId}', 'Group {pcMessageId}', 'Ref {pcMessageId}')")
         Execute($"INSERT INTO GSM_MOBILE_NOTIFICATION_RECIPIENT (CPROPERTY_ID, CREF_NO, CMESSAGE_ID, CRECIPIENT_TYPE, CAPP_TYPE, CFCM_ID) VALUES ('P01', '{pcMessageId}', '{pcMessageId}', '{pcRecipientType}', '{pcAppType}', '{pcFcmId}')")
@@ -110,8 +133,15 @@ Public Class NotifJobTests
         Try
             Do
                 Dim loContext = moListener.GetContext()
-                moPosts.Enqueue((loContext.Request.Headers("Authorization"), JsonDocument.Parse(loContext.Request.InputStream).RootElement))
-                loContext.Response.StatusCode = mnStatus
+                ' As the service does, a body that is not JSON or has no app_id is refused.
+                Dim lnStatus = 400
+                Try
+                    Dim loBody = JsonDocument.Parse(loContext.Request.InputStream).RootElement
+                    moPosts.Enqueue((loContext.Request.Headers("Authorization"), loBody))
+                    If loBody.GetProperty("app_id").GetString() <> "" Then lnStatus = mnStatus
+                Catch ex As JsonException
+                End Try
+                loContext.Response.StatusCode = lnStatus
                 loContext.Response.Close()
             Loop
         Catch ex As Exception When Not moListener.IsListening
