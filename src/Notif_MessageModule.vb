@@ -261,10 +261,7 @@ Module Notif_MessageModule
             Logger.Log.Error(ex)
         Finally
             If loConn IsNot Nothing Then
-                ' ConnectionState.Closed is zero, which is what Nothing becomes for an enum, so
-                ' Close runs only when the connection is not already closed; Dispose runs either
-                ' way.
-                If loConn.State <> Nothing Then
+                If loConn.State <> ConnectionState.Closed Then
                     loConn.Close()
                 End If
                 loConn.Dispose()
