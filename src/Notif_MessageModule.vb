@@ -149,10 +149,7 @@ Module Notif_MessageModule
                             Dim strfilters As String = ""
                             If loListAll.Count > 0 Then
                                 For Each crow In loListAll
-                                    With crow
-                                        strfilters = strfilters & """" & HttpUtility.JavaScriptStringEncode(crow.CFCM_ID) & ""","
-
-                                    End With
+                                    strfilters = strfilters & """" & HttpUtility.JavaScriptStringEncode(crow.CFCM_ID) & ""","
                                 Next
                                 ' This drops the trailing comma. For member IDs a and b the list
                                 ' goes from "a","b", to "a","b".
