@@ -7,11 +7,9 @@ Module Notif_MessageModule
     ''' the process with an unhandled exception.
     ''' </summary>
     Sub Main()
-        Dim loException As New R_Common.R_Exception
         Try
             SendNotif()
         Catch ex As Exception
-            loException.Add(ex)
             Logger.Log.Error(ex)
         End Try
     End Sub
